@@ -94,11 +94,11 @@ Public Class AddMt
         drw.Close()
 
         Dim LoadXml As System.Xml.XmlDocument
-        LoadXml = New Xml.XmlDocument()
+        LoadXml = New System.Xml.XmlDocument()
         LoadXml.LoadXml(vs_info)
 
         '查找此虚拟服务器的主服务器
-        Dim nodelist_M As Xml.XmlNodeList
+        Dim nodelist_M As System.Xml.XmlNodeList
         nodelist_M = LoadXml.SelectNodes("/vservers/vserver[@vid='" & vsid & "']//server[@type='M']")
         For i = 0 To nodelist_M.Count - 1
             Dim serverid As String
@@ -173,10 +173,10 @@ Public Class AddMt
         drw.Close()
 
         '解析xml
-        Dim doc As New Xml.XmlDocument
+        Dim doc As New System.Xml.XmlDocument
         doc.LoadXml(vs_info)
 
-        Dim user_node As Xml.XmlNode
+        Dim user_node As System.Xml.XmlNode
         user_node = doc.SelectSingleNode("//fri[@id='" + userid.Trim + "']")
         If user_node Is Nothing Then
             alert("此用户还没有添加到虚拟服务器！")
@@ -186,15 +186,15 @@ Public Class AddMt
         Dim groupname As String
         groupname = user_node.ParentNode.Attributes.GetNamedItem("name").Value
         'group
-        Dim nodelist_group As Xml.XmlNodeList
+        Dim nodelist_group As System.Xml.XmlNodeList
         nodelist_group = doc.SelectNodes("//vserver[@vid='" + vsid + "']//group[contains(@name,'" + groupname + "')]")
         Dim i, j, k As Integer
 
         '联系人列表
         Dim userid_arry, userdt_array As New ArrayList
         For i = 0 To nodelist_group.Count - 1
-            Dim node_group As Xml.XmlElement = nodelist_group(i)
-            Dim nodelist_fri As Xml.XmlNodeList = node_group.GetElementsByTagName("fri")
+            Dim node_group As System.Xml.XmlElement = nodelist_group(i)
+            Dim nodelist_fri As System.Xml.XmlNodeList = node_group.GetElementsByTagName("fri")
             For j = 0 To nodelist_fri.Count - 1
                 userdt_array.Add(nodelist_fri(j).ParentNode.Attributes.GetNamedItem("name").Value)
                 userid_arry.Add(nodelist_fri(j).Attributes.GetNamedItem("id").Value)
@@ -364,12 +364,12 @@ Public Class AddMt
             Exit Sub
         End If
         drw.Close()
-        Dim LoadXml As Xml.XmlDocument
-        LoadXml = New Xml.XmlDocument
+        Dim LoadXml As System.Xml.XmlDocument
+        LoadXml = New System.Xml.XmlDocument
         LoadXml.LoadXml(vs_info)
 
         '解析用户号段
-        Dim nodelist_user As Xml.XmlNodeList
+        Dim nodelist_user As System.Xml.XmlNodeList
         Dim vsidd As String
         vsidd = Request.QueryString("vsid")
         nodelist_user = LoadXml.SelectNodes("//vserver[@vid='" + vsidd + "']//idrang")
@@ -397,13 +397,13 @@ Public Class AddMt
         duration = CStr(end_time.Subtract(end_c).TotalSeconds)
 
         '保存用户信息
-        Dim set_xml As New Xml.XmlDocument
+        Dim set_xml As New System.Xml.XmlDocument
         Dim xmlContent As String
         xmlContent = "<remark><privilege/></remark>"
         set_xml.LoadXml(xmlContent)
         '如果privilege没有，则创建privilege节点
         If set_xml.SelectSingleNode("/remark/privilege") Is Nothing Then
-            Dim itemnode As Xml.XmlNode
+            Dim itemnode As System.Xml.XmlNode
             itemnode = set_xml.CreateElement("privilege")
             set_xml.SelectSingleNode("/remark").AppendChild(itemnode)
         End If
@@ -446,9 +446,9 @@ Public Class AddMt
             If uri <> 0 Then
                 If i_post > 99 Then Exit For
                 i_post += 1
-                Dim remark, root_remark As Xml.XmlNode
-                Dim item As Xml.XmlElement
-                Dim attr As Xml.XmlAttribute
+                Dim remark, root_remark As System.Xml.XmlNode
+                Dim item As System.Xml.XmlElement
+                Dim attr As System.Xml.XmlAttribute
 
                 remark = set_xml.SelectSingleNode("/remark/privilege/item[@id='" & DataGrid_Man.Items(i).Cells(0).Text & "']")
                 If remark Is Nothing Then
@@ -466,13 +466,13 @@ Public Class AddMt
         Next
 
         '   私有会议
-        Dim priv_node As Xml.XmlNode
+        Dim priv_node As System.Xml.XmlNode
         priv_node = set_xml.SelectSingleNode("/remark/privilege")
         If priv_node Is Nothing Then
             priv_node = set_xml.CreateElement("privilege")
             set_xml.DocumentElement.AppendChild(priv_node)
         End If
-        Dim priv_attr As Xml.XmlAttribute
+        Dim priv_attr As System.Xml.XmlAttribute
         priv_attr = priv_node.Attributes.GetNamedItem("pri")
         If CheckBox_IsPublic.Checked = False Then
             If priv_attr Is Nothing Then
@@ -486,7 +486,7 @@ Public Class AddMt
             End If
         End If
         '   自动记录
-        Dim recordNode As Xml.XmlNode
+        Dim recordNode As System.Xml.XmlNode
         recordNode = set_xml.SelectSingleNode("/remark/meetingrecord")
         If recordNode Is Nothing Then
             recordNode = set_xml.CreateElement("meetingrecord")

@@ -103,7 +103,7 @@ Public Class ModifyMt
         End If
         dr.Close()
         Dim recordset As String = value
-        Dim doc As New Xml.XmlDocument()
+        Dim doc As New System.Xml.XmlDocument()
         doc.XmlResolver = Nothing
         doc.LoadXml(recordset)
         Dim listservernode As XmlNodeList
@@ -219,10 +219,10 @@ Public Class ModifyMt
         End If
         dr.Close()
         Dim recordset As String = value
-        Dim doc As New Xml.XmlDocument()
+        Dim doc As New System.Xml.XmlDocument()
         doc.XmlResolver = Nothing
         doc.LoadXml(recordset)
-        Dim vfrinode As Xml.XmlNode
+        Dim vfrinode As System.Xml.XmlNode
         vfrinode = doc.SelectSingleNode("//fri[@id='" & Me.userid.Trim & "']")
         If vfrinode Is Nothing Then
             alert("此用户还没有添加到虚拟服务器！")
@@ -236,7 +236,7 @@ Public Class ModifyMt
         groupnode = doc.SelectNodes("//vserver[@vid='" & vsid & "']//group[contains(@name,'" & groupname & "')]")
         Dim userids As New ArrayList
         Dim usergroups As New ArrayList
-        Dim chil As Xml.XmlElement
+        Dim chil As System.Xml.XmlElement
         Dim v As Integer
         Dim oneid As Integer
         For oneid = 0 To groupnode.Count - 1
@@ -255,7 +255,7 @@ Public Class ModifyMt
 
         Dim superman As XmlDocument = New XmlDocument
         superman.XmlResolver = Nothing
-        Dim xn As Xml.XmlNode
+        Dim xn As System.Xml.XmlNode
         strsql = "select pri ,userid from user_basicinfo "
         cmd = New OleDbCommand(strsql, conn)
         dr = cmd.ExecuteReader()
@@ -265,7 +265,7 @@ Public Class ModifyMt
             Catch ex As Exception
                 superman.LoadXml("<mcs>4</mcs>")
             End Try
-            Dim xr As Xml.XmlNode
+            Dim xr As System.Xml.XmlNode
             xr = superman.SelectSingleNode("/mcs")
             If getuserpri(CType(xr.InnerText, Integer), "SM") = True Then
                 If Not userids.Contains(dr("userid").ToString.Trim) Then
@@ -415,7 +415,7 @@ Public Class ModifyMt
         End If
         dr.Close()
         Dim recordset As String = value
-        Dim doc As New Xml.XmlDocument()
+        Dim doc As New System.Xml.XmlDocument()
         doc.XmlResolver = Nothing
         doc.LoadXml(recordset)
         Dim vsid As String = Request.QueryString("vsid")

@@ -1,0 +1,6 @@
+<%@ Page Language="vb" %>
+<html>
+<body>
+<p><%= Server.HtmlEncode(Request.QueryString("info")) %></p>
+</body>
+</html>
