@@ -12,6 +12,8 @@ Public Class ErrorPageTests
     <Theory>
     <InlineData("AddMt.aspx?vsid=1")>
     <InlineData("AddMt.aspx?vsid=x&userid=1001")>
+    <InlineData("modifymeeting.aspx?meetingid=1001")>
+    <InlineData("modifymeeting.aspx?meetingid=x&vsid=1")>
     Public Sub BadParametersRedirectToErrorPage(ByVal url As String)
         Dim page = WebPage.Open(url)
         Assert.Equal(HttpStatusCode.Found, page.Response.StatusCode)
