@@ -58,20 +58,22 @@ Public Class AddMtTests
         Assert.Contains("创建成功!", page.Click("Img_Sure").Alerts())
 
         Dim start = New Date(2027, 3, 4, 5, 6, 7)
+        Dim epoch = New Date(1970, 1, 1)
         Dim meeting = Db.Row("select * from meeting_basicinfo where meetingid=@p0", meetingid)
         Assert.Equal("1001", meeting("createuserid"))
         Assert.Equal("103", meeting("serverid"))
         Assert.Equal("12", meeting("limitvideo"))
         Assert.Equal("新会议", meeting("meetingname"))
         Assert.Equal("C", meeting("meetingmode"))
-        Assert.Equal(CStr(start.Subtract(New Date(1970, 1, 1)).TotalSeconds), meeting("foundtime"))
+        Assert.Equal(CStr(start.Subtract(epoch).TotalSeconds), meeting("foundtime"))
         Assert.Equal(CStr(start.AddYears(30).Subtract(start).TotalSeconds), meeting("duration"))
         Assert.Equal("<remark><privilege pri=""1""><item id=""1002"" privi=""268435460"" /><item id=""1003"" privi=""12"" />" &
                      "<item id=""1004"" privi=""536870914"" /></privilege><meetingrecord>true</meetingrecord></remark>", meeting("remark"))
 
         Dim command = Db.Row("select * from meeting_command where command='createmeeting' and content like @p0", "%<minfo id=""" & meetingid & """%")
         Assert.Equal("103", command("serverid"))
-        Assert.InRange(CDbl(command("executetime")), Date.Now.Subtract(New Date(1970, 1, 1)).TotalSeconds - 60, Date.Now.Subtract(New Date(1970, 1, 1)).TotalSeconds + 1)
+        Dim secondsNow = Date.Now.Subtract(epoch).TotalSeconds
+        Assert.InRange(CDbl(command("executetime")), secondsNow - 60, secondsNow + 1)
         Assert.Contains(" name=""新会议"" pwd="""" stime=""" & meeting("foundtime") & """", command("content"))
         Assert.EndsWith("></minfo>" & meeting("remark") & "</mt>", command("content"))
     End Sub
