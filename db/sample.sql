@@ -1,4 +1,5 @@
 -- Sample data for the start and test commands: two virtual servers, their users and one meeting.
+-- Contact 1006 has no user row.
 SET NAMES utf8mb4;
 
 INSERT INTO server_info (serverid, info) VALUES (1314816,
@@ -12,6 +13,7 @@ INSERT INTO server_info (serverid, info) VALUES (1314816,
       <fri id="1001"/>
       <fri id="1002"/>
       <fri id="1003"/>
+      <fri id="1006"/>
       <group name="一组">
         <fri id="1004"/>
       </group>
@@ -43,6 +45,6 @@ INSERT INTO user_basicinfo (userid, username, pri) VALUES
 
 INSERT INTO meeting_basicinfo (meetingid, createuserid, serverid, maxpeople, maxvideo, limitpeople, limitvideo,
   meetingname, meetingmode, meetingpwd, info, remark, foundtime, duration) VALUES
-  (1001, 1001, 103, 20, 20, 20, 20, '周例会', 'A', '', '每周一上午',
+  (1001, 1001, 103, 20, 20, 20, 20, '周例会', 'A', '8888', '每周一上午',
    '<remark><privilege pri="1"><item id="1002" privi="268435468" /><item id="1003" privi="268435460" /><item id="3002" privi="536870914" /></privilege><meetingrecord>true</meetingrecord></remark>',
    1767258000, 946684800);

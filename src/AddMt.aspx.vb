@@ -82,7 +82,7 @@ Public Class AddMt
         sql = "select * from server_info where  serverid=1314816"
         cmd = New OleDb.OleDbCommand(sql, OldCon)
         drw = cmd.ExecuteReader
-        If Not drw.Read Then
+        If Not drw.Read OrElse drw.Item("info") Is System.DBNull.Value Then
             drw.Close()
             OldCon.Close()
             Exit Sub
@@ -210,9 +210,8 @@ Public Class AddMt
                 cmd = New OleDb.OleDbCommand(sql, OldCon)
                 cmd.Parameters.Add(New OleDb.OleDbParameter("?", userid_arry.Item(k)))
                 drw = cmd.ExecuteReader
-                drw.Read()
                 row.Item("userid") = userid_arry.Item(k)
-                row.Item("username") = drw.Item("username")
+                If drw.Read() Then row.Item("username") = drw.Item("username")
                 row.Item("groupname") = userdt_array.Item(k)
                 drw.Close()
                 row.Item("attend") = False
@@ -509,6 +508,12 @@ Public Class AddMt
         Dim trans As OleDb.OleDbTransaction
         trans = OldCon.BeginTransaction
         Try
+            '获取会议ID
+            cmd = New OleDb.OleDbCommand("select max(meetingid) from meeting_basicinfo ", OldCon)
+            cmd.Transaction = trans
+            drw = cmd.ExecuteReader
+            If drw.Read AndAlso drw.Item(0) IsNot System.DBNull.Value Then Tbx_MeetingID.Text = drw.Item(0) + 1
+            drw.Close()
             nt = New Date(1970, 1, 1)
             start_c = nt
             Dim timenow As System.TimeSpan

@@ -94,7 +94,7 @@ Public Class ModifyMt
         cmd = New OleDbCommand(strsql, conn)
         dr = cmd.ExecuteReader()
         Dim value As String
-        If dr.Read() Then
+        If dr.Read() AndAlso dr("info") IsNot DBNull.Value Then
             value = CType(dr("info"), String)
         Else
             dr.Close()
@@ -136,6 +136,7 @@ Public Class ModifyMt
         Dim remark As String
         If dr.Read Then
             Tbx_MeetingName.Text = dr("meetingname")
+            MeetingPwd.Text = dr("meetingpwd")
             username = dr("username")
             userid = dr("userid")
             Tbx_UserID.Text = dr("userid")
@@ -289,9 +290,8 @@ Public Class ModifyMt
             strsql = "select username from user_basicinfo where userid=" & userids(v)
             cmd = New OleDbCommand(strsql, conn)
             r = cmd.ExecuteReader()
-            r.Read()
             row("userid") = userids(v)
-            row("username") = r("username")
+            If r.Read() Then row("username") = r("username")
             row("groupname") = usergroups(v)
             r.Close()
             If xn Is Nothing Then
@@ -422,14 +422,20 @@ Public Class ModifyMt
         Dim nume As Integer
         Dim tempDate As DateTime = New DateTime(1970, 1, 1, 0, 0, 0)
         Dim CreateDateGmt As DateTime = tempDate
-        tempDate = New DateTime(CType(Tbox_Year.Text(), Integer), CType(Tbox_Month.Text(), Integer), CType(Tbox_Day.Text, Integer), CType(Tbox_Hour.Text, Integer), CType(Tbox_Minute.Text, Integer), CType(Tbox_Seconds.Text, Integer))
+        Try
+            tempDate = New DateTime(CType(Tbox_Year.Text(), Integer), CType(Tbox_Month.Text(), Integer), CType(Tbox_Day.Text, Integer), CType(Tbox_Hour.Text, Integer), CType(Tbox_Minute.Text, Integer), CType(Tbox_Seconds.Text, Integer))
+        Catch ex As Exception
+            alert("请输入的时间不正确！")
+            conn.Close()
+            Exit Sub
+        End Try
         Dim CreateDate As DateTime = tempDate
         tempDate = DateTime.Now
         Dim DestroyDate As DateTime = tempDate.AddYears(30)
         Dim bootdatetime As TimeSpan = CreateDate.Subtract(CreateDateGmt)
         Dim Created As String = bootdatetime.TotalSeconds
         bootdatetime = DestroyDate.Subtract(CreateDate)
-        Dim Duration As String = bootdatetime.TotalSeconds
+        Dim Duration As String = Int(bootdatetime.TotalSeconds)
 
 #End Region
 #Region "处理remark"
@@ -556,7 +562,7 @@ Public Class ModifyMt
             strsql = "update meeting_basicinfo " & _
            " set meetingname=?,meetingmode=?,meetingpwd=?,info=?,remark=?" & _
           ",maxpeople=?,maxvideo=?,limitpeople=?" & _
-                  ",limitvideo=?" & _
+                  ",limitvideo=?,foundtime=?,duration=?" & _
            " where meetingid=?"
             cmd = New OleDbCommand(strsql, conn)
             cmd.Transaction = tran
@@ -569,6 +575,8 @@ Public Class ModifyMt
             cmd.Parameters.AddWithValue("?", CInt(MaxPeople.Text))
             cmd.Parameters.AddWithValue("?", CInt(MaxPeople.Text))
             cmd.Parameters.AddWithValue("?", CInt(MaxPeople.Text))
+            cmd.Parameters.AddWithValue("?", CLng(Created))
+            cmd.Parameters.AddWithValue("?", CLng(Duration))
             cmd.Parameters.AddWithValue("?", CLng(Tbx_MeetingID.Text.Trim))
             cmd.ExecuteNonQuery()
 
@@ -578,6 +586,8 @@ Public Class ModifyMt
                             " serverid=""" & xmlattr(Drp_DestServerId.SelectedValue) & """" & _
                             " name=""" & xmlattr(Tbx_MeetingName.Text) & """" & _
                             " pwd=""" & xmlattr(MeetingPwd.Text) & """" & _
+                            " stime=""" & Created & """" & _
+                            " duration=""" & Duration & """" & _
                             " mode=""" & xmlattr(DropDownList_Mode.SelectedItem.Value.ToString) & """" & _
                                  " maxpeople=""" & xmlattr(MaxPeople.Text) & """" & _
                                  " maxvideo=""" & xmlattr(MaxPeople.Text) & """" & _

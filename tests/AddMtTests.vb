@@ -12,8 +12,8 @@ Public Class AddMtTests
         Assert.Contains("<option value=""101"">101</option>", page.Html)
         Assert.Contains("<option value=""103"">103</option>", page.Html)
         Assert.DoesNotContain("<option value=""102"">", page.Html)
-        Assert.Equal({"1002 王芳 教学部", "1003 李娜 教学部", "1004 刘洋 一组"}, page.Rows())
-        Assert.Contains("<span id=""Lbl_Note"">3</span>", page.Html)
+        Assert.Equal({"1002 王芳 教学部", "1003 李娜 教学部", "1006 &nbsp; 教学部", "1004 刘洋 一组"}, page.Rows())
+        Assert.Contains("<span id=""Lbl_Note"">4</span>", page.Html)
         Assert.False(page.Checked("1002", "CheckBox_Attend"))
     End Sub
 
@@ -76,6 +76,20 @@ Public Class AddMtTests
         Assert.InRange(CDbl(command("executetime")), secondsNow - 60, secondsNow + 1)
         Assert.Contains(" name=""新会议"" pwd="""" stime=""" & meeting("foundtime") & """", command("content"))
         Assert.EndsWith("></minfo>" & meeting("remark") & "</mt>", command("content"))
+    End Sub
+
+    <Fact>
+    Public Sub TwoFormsOpenedTogetherCreateTwoMeetings()
+        Dim first = WebPage.Open(Url)
+        Dim second = WebPage.Open(Url)
+        first.Fields("Tbx_MeetingName") = "先开"
+        second.Fields("Tbx_MeetingName") = "后开"
+        first.Fields("MaxPeople") = "10"
+        second.Fields("MaxPeople") = "10"
+        Assert.Contains("创建成功!", first.Click("Img_Sure").Alerts())
+        Assert.Contains("创建成功!", second.Click("Img_Sure").Alerts())
+        Assert.Equal(CInt(Db.Scalar("select meetingid from meeting_basicinfo where meetingname='先开'")) + 1,
+                     CInt(Db.Scalar("select meetingid from meeting_basicinfo where meetingname='后开'")))
     End Sub
 
     <Fact>
