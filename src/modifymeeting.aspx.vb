@@ -95,17 +95,16 @@ Public Class ModifyMt
         dr = cmd.ExecuteReader()
         Dim value As String
         If dr.Read() AndAlso dr("info") IsNot DBNull.Value Then
-            value = CType(dr("info"), String)
+            value = dr("info")
         Else
             dr.Close()
             conn.Close()
             Exit Sub
         End If
         dr.Close()
-        Dim recordset As String = value
         Dim doc As New System.Xml.XmlDocument()
         doc.XmlResolver = Nothing
-        doc.LoadXml(recordset)
+        doc.LoadXml(value)
         Dim listservernode As XmlNodeList
         listservernode = doc.SelectNodes("//vserver[@vid='" & vsid & "']//server[@type='M']")
         For i = 0 To listservernode.Count - 1
@@ -211,7 +210,7 @@ Public Class ModifyMt
         Dim value As String = ""
 
         If dr("info") IsNot DBNull.Value Then
-            value = CType(dr("info"), String)
+            value = dr("info")
         Else
             alert("没有虚拟服务器信息！")
             dr.Close()
@@ -219,10 +218,9 @@ Public Class ModifyMt
             Exit Sub
         End If
         dr.Close()
-        Dim recordset As String = value
         Dim doc As New System.Xml.XmlDocument()
         doc.XmlResolver = Nothing
-        doc.LoadXml(recordset)
+        doc.LoadXml(value)
         Dim vfrinode As System.Xml.XmlNode
         vfrinode = doc.SelectSingleNode("//fri[@id='" & Me.userid.Trim & "']")
         If vfrinode Is Nothing Then
@@ -406,7 +404,7 @@ Public Class ModifyMt
         End If
         Dim value As String = ""
         If dr("info") IsNot DBNull.Value Then
-            value = CType(dr("info"), String)
+            value = dr("info")
         Else
             alert("没有虚拟服务器信息！")
             dr.Close()
@@ -414,28 +412,22 @@ Public Class ModifyMt
             Exit Sub
         End If
         dr.Close()
-        Dim recordset As String = value
         Dim doc As New System.Xml.XmlDocument()
         doc.XmlResolver = Nothing
-        doc.LoadXml(recordset)
-        Dim vsid As String = Request.QueryString("vsid")
+        doc.LoadXml(value)
         Dim nume As Integer
-        Dim tempDate As DateTime = New DateTime(1970, 1, 1, 0, 0, 0)
-        Dim CreateDateGmt As DateTime = tempDate
+        Dim CreateDateGmt As DateTime = New DateTime(1970, 1, 1, 0, 0, 0)
+        Dim CreateDate As DateTime
         Try
-            tempDate = New DateTime(CType(Tbox_Year.Text(), Integer), CType(Tbox_Month.Text(), Integer), CType(Tbox_Day.Text, Integer), CType(Tbox_Hour.Text, Integer), CType(Tbox_Minute.Text, Integer), CType(Tbox_Seconds.Text, Integer))
+            CreateDate = New DateTime(CType(Tbox_Year.Text, Integer), CType(Tbox_Month.Text, Integer), CType(Tbox_Day.Text, Integer), CType(Tbox_Hour.Text, Integer), CType(Tbox_Minute.Text, Integer), CType(Tbox_Seconds.Text, Integer))
         Catch ex As Exception
             alert("请输入的时间不正确！")
             conn.Close()
             Exit Sub
         End Try
-        Dim CreateDate As DateTime = tempDate
-        tempDate = DateTime.Now
-        Dim DestroyDate As DateTime = tempDate.AddYears(30)
-        Dim bootdatetime As TimeSpan = CreateDate.Subtract(CreateDateGmt)
-        Dim Created As String = bootdatetime.TotalSeconds
-        bootdatetime = DestroyDate.Subtract(CreateDate)
-        Dim Duration As String = Int(bootdatetime.TotalSeconds)
+        Dim DestroyDate As DateTime = DateTime.Now.AddYears(30)
+        Dim Created As String = CreateDate.Subtract(CreateDateGmt).TotalSeconds
+        Dim Duration As String = Int(DestroyDate.Subtract(CreateDate).TotalSeconds)
 
 #End Region
 #Region "处理remark"
@@ -488,7 +480,7 @@ Public Class ModifyMt
             Else
                 Record = 0
             End If
-            nume = CInt((Attend Or Spokenman Or Chairman Or Manager Or Record))
+            nume = Attend Or Spokenman Or Chairman Or Manager Or Record
             If nume <> 0 Then
                 If savenum > 99 Then
                     Exit For
@@ -496,13 +488,13 @@ Public Class ModifyMt
                     savenum = savenum + 1
                 End If
                 Dim xn1 As XmlNode
-                xn1 = remark.SelectSingleNode("/remark/privilege/item[@id='" + CType(DataGrid_Man.Items(i), TableRow).Cells(0).Text + "']")
+                xn1 = remark.SelectSingleNode("/remark/privilege/item[@id='" + DataGrid_Man.Items(i).Cells(0).Text + "']")
                 If xn1 Is Nothing Then
                     Dim elem As XmlElement
                     Dim arr As XmlAttribute
                     elem = remark.CreateElement("item")
                     arr = remark.CreateAttribute("id")
-                    arr.Value = CType(DataGrid_Man.Items(i), TableRow).Cells(0).Text
+                    arr.Value = DataGrid_Man.Items(i).Cells(0).Text
                     elem.Attributes.Append(arr)
                     arr = remark.CreateAttribute("privi")
                     arr.Value = nume.ToString()
@@ -556,9 +548,7 @@ Public Class ModifyMt
 #End Region
         Dim tran As OleDbTransaction = conn.BeginTransaction
         Try
-            CreateDateGmt = New DateTime(1970, 1, 1)
-            Dim nowDate As DateTime = DateTime.Now
-            Dim elapsed As TimeSpan = nowDate.Subtract(CreateDateGmt)
+            Dim elapsed As TimeSpan = DateTime.Now.Subtract(CreateDateGmt)
             strsql = "update meeting_basicinfo " & _
            " set meetingname=?,meetingmode=?,meetingpwd=?,info=?,remark=?" & _
           ",maxpeople=?,maxvideo=?,limitpeople=?" & _
