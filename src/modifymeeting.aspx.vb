@@ -237,9 +237,9 @@ Public Class ModifyMt
         Dim usergroups As New ArrayList
         Dim chil As System.Xml.XmlElement
         Dim v As Integer
-        Dim oneid As Integer
-        For oneid = 0 To groupnode.Count - 1
-            chil = groupnode(oneid)
+        Dim i As Integer
+        For i = 0 To groupnode.Count - 1
+            chil = groupnode(i)
             Dim vfri As XmlNodeList
             vfri = chil.GetElementsByTagName("fri")
             For v = 0 To vfri.Count - 1
@@ -299,13 +299,13 @@ Public Class ModifyMt
                 row("manager") = False
                 row("record") = False
             Else
-                Dim value2 As String
-                value2 = xn.Attributes.GetNamedItem("privi").Value
-                row("attend") = getpri(CType(value2, Integer), "attend")
-                row("spokenman") = getpri(CType(value2, Integer), "spokenman")
-                row("chairman") = getpri(CType(value2, Integer), "chairman")
-                row("manager") = getpri(CType(value2, Integer), "manager")
-                row("record") = getpri(CType(value2, Integer), "record")
+                Dim privi As String
+                privi = xn.Attributes.GetNamedItem("privi").Value
+                row("attend") = getpri(CType(privi, Integer), "attend")
+                row("spokenman") = getpri(CType(privi, Integer), "spokenman")
+                row("chairman") = getpri(CType(privi, Integer), "chairman")
+                row("manager") = getpri(CType(privi, Integer), "manager")
+                row("record") = getpri(CType(privi, Integer), "record")
             End If
             fridata.Rows.Add(row)
         Next
@@ -391,7 +391,7 @@ Public Class ModifyMt
         Dim conn As New OleDbConnection(ConfigurationSettings.AppSettings("connString"))
         conn.Open()
         Dim cmd As OleDbCommand
-        Dim str As String
+        Dim remarktext As String
         Dim dr As OleDbDataReader
         Dim strsql As String
         strsql = "select info from server_info  where serverid=1314816"
@@ -415,7 +415,7 @@ Public Class ModifyMt
         Dim doc As New System.Xml.XmlDocument()
         doc.XmlResolver = Nothing
         doc.LoadXml(value)
-        Dim nume As Integer
+        Dim privi As Integer
         Dim CreateDateGmt As DateTime = New DateTime(1970, 1, 1, 0, 0, 0)
         Dim CreateDate As DateTime
         Try
@@ -480,28 +480,28 @@ Public Class ModifyMt
             Else
                 Record = 0
             End If
-            nume = Attend Or Spokenman Or Chairman Or Manager Or Record
-            If nume <> 0 Then
+            privi = Attend Or Spokenman Or Chairman Or Manager Or Record
+            If privi <> 0 Then
                 If savenum > 99 Then
                     Exit For
                 Else
                     savenum = savenum + 1
                 End If
-                Dim xn1 As XmlNode
-                xn1 = remark.SelectSingleNode("/remark/privilege/item[@id='" + DataGrid_Man.Items(i).Cells(0).Text + "']")
-                If xn1 Is Nothing Then
+                Dim itemnode As XmlNode
+                itemnode = remark.SelectSingleNode("/remark/privilege/item[@id='" + DataGrid_Man.Items(i).Cells(0).Text + "']")
+                If itemnode Is Nothing Then
                     Dim elem As XmlElement
-                    Dim arr As XmlAttribute
+                    Dim itemattr As XmlAttribute
                     elem = remark.CreateElement("item")
-                    arr = remark.CreateAttribute("id")
-                    arr.Value = DataGrid_Man.Items(i).Cells(0).Text
-                    elem.Attributes.Append(arr)
-                    arr = remark.CreateAttribute("privi")
-                    arr.Value = nume.ToString()
-                    elem.Attributes.Append(arr)
-                    Dim xn4 As XmlNode
-                    xn4 = remark.SelectSingleNode("/remark/privilege")
-                    xn4.AppendChild(elem)
+                    itemattr = remark.CreateAttribute("id")
+                    itemattr.Value = DataGrid_Man.Items(i).Cells(0).Text
+                    elem.Attributes.Append(itemattr)
+                    itemattr = remark.CreateAttribute("privi")
+                    itemattr.Value = privi.ToString()
+                    elem.Attributes.Append(itemattr)
+                    Dim privnode As XmlNode
+                    privnode = remark.SelectSingleNode("/remark/privilege")
+                    privnode.AppendChild(elem)
                 End If
             End If
         Next
@@ -524,26 +524,26 @@ Public Class ModifyMt
                 xn.Attributes.Remove(attr)
             End If
         End If
-        Dim xn3 As XmlNode
-        xn3 = remark.SelectSingleNode("/remark/meetingrecord")
-        If xn3 Is Nothing Then
-            xn3 = remark.CreateElement("meetingrecord")
-            remark.DocumentElement.AppendChild(xn3)
+        Dim recordNode As XmlNode
+        recordNode = remark.SelectSingleNode("/remark/meetingrecord")
+        If recordNode Is Nothing Then
+            recordNode = remark.CreateElement("meetingrecord")
+            remark.DocumentElement.AppendChild(recordNode)
         End If
         If Che_MeetingRecord.Checked Then
-            If Not xn3.InnerText = "true" Then
-                xn3.InnerText = "true"
+            If Not recordNode.InnerText = "true" Then
+                recordNode.InnerText = "true"
 
             End If
         Else
-            If Not xn3.InnerText = "false" Then
-                xn3.InnerText = "false"
+            If Not recordNode.InnerText = "false" Then
+                recordNode.InnerText = "false"
             End If
 
 
         End If
 
-        str = remark.InnerXml
+        remarktext = remark.InnerXml
 
 #End Region
         Dim tran As OleDbTransaction = conn.BeginTransaction
@@ -560,7 +560,7 @@ Public Class ModifyMt
             cmd.Parameters.AddWithValue("?", DropDownList_Mode.SelectedValue)
             cmd.Parameters.AddWithValue("?", MeetingPwd.Text)
             cmd.Parameters.AddWithValue("?", Meeting_OrderM.Text)
-            cmd.Parameters.AddWithValue("?", str)
+            cmd.Parameters.AddWithValue("?", remarktext)
             cmd.Parameters.AddWithValue("?", CInt(MaxPeople.Text))
             cmd.Parameters.AddWithValue("?", CInt(MaxPeople.Text))
             cmd.Parameters.AddWithValue("?", CInt(MaxPeople.Text))
@@ -583,7 +583,7 @@ Public Class ModifyMt
                                  " maxvideo=""" & xmlattr(MaxPeople.Text) & """" & _
                                  " limitpeople=""" & xmlattr(MaxPeople.Text) & """" & _
       " limitvideo=""" & xmlattr(MaxPeople.Text) & """" & _
-                            "></minfo>" & str & "</mt>"
+                            "></minfo>" & remarktext & "</mt>"
 
             strsql = "insert into meeting_command (serverid,executetime,command,content)" & _
                  "values("
