@@ -69,8 +69,6 @@ Public Class AddMt
     End Sub
     Private Sub bindserverid()
 
-        Dim vsid As String = Request.QueryString("vsid")
-
         Dim OldCon As New OleDb.OleDbConnection(ConfigurationSettings.AppSettings("connString"))
         OldCon.Open()
 
@@ -93,13 +91,13 @@ Public Class AddMt
 
         drw.Close()
 
-        Dim LoadXml As System.Xml.XmlDocument
-        LoadXml = New System.Xml.XmlDocument()
-        LoadXml.LoadXml(vs_info)
+        Dim doc As System.Xml.XmlDocument
+        doc = New System.Xml.XmlDocument()
+        doc.LoadXml(vs_info)
 
         '查找此虚拟服务器的主服务器
         Dim nodelist_M As System.Xml.XmlNodeList
-        nodelist_M = LoadXml.SelectNodes("/vservers/vserver[@vid='" & vsid & "']//server[@type='M']")
+        nodelist_M = doc.SelectNodes("/vservers/vserver[@vid='" & vsid & "']//server[@type='M']")
         For i = 0 To nodelist_M.Count - 1
             Dim serverid As String
             serverid = nodelist_M(i).Attributes.GetNamedItem("serverid").Value
@@ -312,13 +310,11 @@ Public Class AddMt
     End Sub
 
     Private Sub Img_Sure_Click(ByVal sender As System.Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles Img_Sure.Click
-        Dim nt As Date = New Date(1970, 1, 1, 0, 0, 0)
 
-        Dim start_c, end_c As Date
-        start_c = nt
+        Dim epoch_date, start_date As Date
+        epoch_date = New Date(1970, 1, 1, 0, 0, 0)
         Try
-            nt = New Date(CInt(Tbox_Year.Text), CInt(Tbox_Month.Text), CInt(Tbox_Day.Text), CInt(Tbox_Hour.Text), CInt(Tbox_Minute.Text), CInt(Tbox_Seconds.Text))
-            end_c = nt
+            start_date = New Date(CInt(Tbox_Year.Text), CInt(Tbox_Month.Text), CInt(Tbox_Day.Text), CInt(Tbox_Hour.Text), CInt(Tbox_Minute.Text), CInt(Tbox_Seconds.Text))
         Catch ex As Exception
             alert("请输入的时间不正确！")
             Exit Sub
@@ -363,15 +359,13 @@ Public Class AddMt
             Exit Sub
         End If
         drw.Close()
-        Dim LoadXml As System.Xml.XmlDocument
-        LoadXml = New System.Xml.XmlDocument
-        LoadXml.LoadXml(vs_info)
+        Dim doc As System.Xml.XmlDocument
+        doc = New System.Xml.XmlDocument
+        doc.LoadXml(vs_info)
 
         '解析用户号段
         Dim nodelist_user As System.Xml.XmlNodeList
-        Dim vsidd As String
-        vsidd = Request.QueryString("vsid")
-        nodelist_user = LoadXml.SelectNodes("//vserver[@vid='" + vsidd + "']//idrang")
+        nodelist_user = doc.SelectNodes("//vserver[@vid='" + vsid + "']//idrang")
         Dim user_min, user_max As Object
         Dim i As Integer
         For i = 0 To nodelist_user.Count - 1
@@ -390,10 +384,10 @@ Public Class AddMt
 
         Dim end_time As Date '会议结束时间
         Dim start_time As String
-        end_time = end_c.AddYears(30)
-        start_time = CStr(end_c.Subtract(start_c).TotalSeconds)
+        end_time = start_date.AddYears(30)
+        start_time = CStr(start_date.Subtract(epoch_date).TotalSeconds)
         Dim duration As String
-        duration = CStr(end_time.Subtract(end_c).TotalSeconds)
+        duration = CStr(end_time.Subtract(start_date).TotalSeconds)
 
         '保存用户信息
         Dim set_xml As New System.Xml.XmlDocument
@@ -441,8 +435,8 @@ Public Class AddMt
             Else
                 record = 0
             End If
-            Dim uri As Integer = attend Or spokenman Or chairman Or manager Or record
-            If uri <> 0 Then
+            Dim privi As Integer = attend Or spokenman Or chairman Or manager Or record
+            If privi <> 0 Then
                 If i_post > 99 Then Exit For
                 i_post += 1
                 Dim remark, root_remark As System.Xml.XmlNode
@@ -456,7 +450,7 @@ Public Class AddMt
                     attr.Value = DataGrid_Man.Items(i).Cells(0).Text
                     item.Attributes.Append(attr)
                     attr = set_xml.CreateAttribute("privi")
-                    attr.Value = uri.ToString
+                    attr.Value = privi.ToString
                     item.Attributes.Append(attr)
                     root_remark = set_xml.SelectSingleNode("/remark/privilege")
                     root_remark.AppendChild(item)
@@ -514,10 +508,8 @@ Public Class AddMt
             drw = cmd.ExecuteReader
             If drw.Read AndAlso drw.Item(0) IsNot System.DBNull.Value Then Tbx_MeetingID.Text = drw.Item(0) + 1
             drw.Close()
-            nt = New Date(1970, 1, 1)
-            start_c = nt
             Dim timenow As System.TimeSpan
-            timenow = Date.Now.Subtract(start_c)
+            timenow = Date.Now.Subtract(epoch_date)
             sql = "insert into meeting_basicinfo (meetingid,createuserid,serverid,maxpeople,maxvideo,limitpeople,limitvideo,meetingname,meetingmode,meetingpwd,info,remark,foundtime,duration) values(" + _
             "?,?,?,?,?,?,?,?,?,?,?,?," + _
             start_time + "," + _
